@@ -535,6 +535,8 @@ Public Class DcTcp
     sea.UserToken = mTcp.Client
     sea.DisconnectReuseSocket = True
     AddHandler sea.Completed, AddressOf CallBackDisconnection
+    ' Under Mono a disconnect alone leaves the link open, so the link is shut down first.
+    mTcp.Client.Shutdown(SocketShutdown.Both)
     mTcp.Client.DisconnectAsync(sea)
   End Function
 
