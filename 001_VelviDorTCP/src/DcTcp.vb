@@ -111,6 +111,8 @@ Public Class DcTcp
     If Directory.Exists(My.ApplicationSettings.DirectoryCorpi) = False Then
       Directory.CreateDirectory(My.ApplicationSettings.DirectoryCorpi)
     End If
+    ' NuovoDocumento moves each header into DirectoryDocumenti, so it has to exist.
+    Directory.CreateDirectory(My.ApplicationSettings.DirectoryDocumenti)
 
   End Sub
   Friend WithEvents tmrPing As System.Timers.Timer
@@ -174,6 +176,8 @@ Public Class DcTcp
           mTcp.GetStream.BeginRead(Me.mbytReadBuffer, 0, mcstREAD_BUFFER_SIZE, AddressOf CallBackDataArrival, Nothing)
         Catch
           If mTcp.Client.Connected Then
+            ' Under Mono a disconnect alone leaves the link open, so the link is shut down first.
+            mTcp.Client.Shutdown(SocketShutdown.Both)
             mTcp.Client.Disconnect(True)
             SyncLock LockTimer
               tmrPing.Stop()
