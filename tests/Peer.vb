@@ -10,15 +10,15 @@ Friend Class Peer
   Public ReadOnly Dc As DcTcp
   Public ReadOnly Pagine As New ConcurrentQueue(Of Byte())
   Private ReadOnly mEventi As New BlockingCollection(Of String)
-  Private ReadOnly mListener As New TcpListener(IPAddress.Loopback, 0)
+  Public ReadOnly Listener As New TcpListener(IPAddress.Loopback, 0)
   Private mClient As TcpClient
   Private mReader As StreamReader
 
   Public Sub New()
-    mListener.Start()
+    Listener.Start()
     Dim oIni As New DsNetFileIni.DsFileIni
     Dim strIni As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DcSettings.ini")
-    oIni.WriteIniString(strIni, "DcSettings", "PortaRemota", CType(mListener.LocalEndpoint, IPEndPoint).Port.ToString)
+    oIni.WriteIniString(strIni, "DcSettings", "PortaRemota", CType(Listener.LocalEndpoint, IPEndPoint).Port.ToString)
     oIni.WriteIniString(strIni, "DcSettings", "PercorsoLavoro", Lavoro)
     Dc = New DcTcp
     AddHandler Dc.StatoConnessione, Sub(c, e) mEventi.Add("StatoConnessione " & c & " " & e)
@@ -34,7 +34,7 @@ Friend Class Peer
   ''' <summary>Connects DcTcp to this peer.</summary>
   Public Sub Accetta()
     Dc.Connetti()
-    mClient = mListener.AcceptTcpClient
+    mClient = Listener.AcceptTcpClient
     mClient.ReceiveTimeout = 10000
     mReader = New StreamReader(mClient.GetStream, Encoding.ASCII)
   End Sub
@@ -80,6 +80,6 @@ Friend Class Peer
 
   Public Sub Dispose() Implements IDisposable.Dispose
     If mClient IsNot Nothing Then mClient.Close()
-    mListener.Stop()
+    Listener.Stop()
   End Sub
 End Class

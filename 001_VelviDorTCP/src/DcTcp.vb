@@ -664,8 +664,6 @@ Public Class DcTcp
 
   Private Sub tmrPing_Elapsed(sender As Object, e As System.Timers.ElapsedEventArgs) Handles tmrPing.Elapsed
     SyncLock LockTimer
-      If tmrPing.Enabled = False Then Exit Sub
-
       tmrPingTimeout.Stop()
       If mTcp.Connected = True Then
         If mAttivita.Codice = DcTcpAttività.enmDcTcpConnessioneAttivita.dctca_Idle Then
@@ -694,8 +692,6 @@ Public Class DcTcp
 
   Private Sub tmrPingTimeout_Elapsed(sender As Object, e As System.Timers.ElapsedEventArgs) Handles tmrPingTimeout.Elapsed
     SyncLock LockTimer
-      If tmrPingTimeout.Enabled = False Then Exit Sub
-
       tmrPingTimeout.Stop()
       If mTcp.Connected = True Then
         ' A missing reply is ignored while a transfer runs, so a long download never closes the
