@@ -8,7 +8,6 @@ Friend Class Peer
   Public ReadOnly Comandi As New DsTcpUdtComandi
   Public ReadOnly Lavoro As String = Path.Combine(Path.GetTempPath, Path.GetRandomFileName)
   Public ReadOnly Dc As DcTcp
-  Public ReadOnly Pagine As New ConcurrentQueue(Of Byte())
   Private ReadOnly mEventi As New BlockingCollection(Of String)
   Public ReadOnly Listener As New TcpListener(IPAddress.Loopback, 0)
   Private mClient As TcpClient
@@ -25,10 +24,7 @@ Friend Class Peer
     AddHandler Dc.NotificaMessaggio, Sub(m, v) mEventi.Add("NotificaMessaggio " & m & v)
     AddHandler Dc.InizioRicezioneDocumento, Sub(id, nome) mEventi.Add("InizioRicezioneDocumento " & id & " " & nome)
     AddHandler Dc.FineRicezioneDocumento, Sub(id, d, v) mEventi.Add("FineRicezioneDocumento " & id & " " & d & " " & v)
-    AddHandler Dc.PaginaRicevuta, Sub(id, nome, b)
-                                    Pagine.Enqueue(b)
-                                    mEventi.Add("PaginaRicevuta " & nome & " " & Encoding.ASCII.GetString(b))
-                                  End Sub
+    AddHandler Dc.PaginaRicevuta, Sub(id, nome, b) mEventi.Add("PaginaRicevuta " & nome & " " & Encoding.ASCII.GetString(b))
   End Sub
 
   ''' <summary>Connects DcTcp to this peer.</summary>
