@@ -2,12 +2,13 @@ Public Class RicezioneTests
   Private Shared ReadOnly Intestazione As String = String.Join(vbCrLf, "[Proprieta]", "Id=D1", "[Collegati]", "NumeroCollegati=2", "")
 
   ''' <summary>Sends a document as the server does, each file on request; Nothing as body sends none.</summary>
-  Private Shared Sub InviaDocumento(ByVal p As Peer, ByVal NomeTestata As String, ByVal Corpo As String, ByVal Testata As String)
+  Private Shared Sub InviaDocumento(ByVal p As Peer, ByVal NomeTestata As String, ByVal Corpo As String, ByVal Testata As String,
+                                    Optional ByVal Collegato As Integer = 0)
     Dim c As DsTcpUdtComandi = p.Comandi
     p.Invia(c.ServerToClient.Richieste.RichiestaInvioDocumento)
     Assert.Equal(c.ClientToServer.Richieste.InfoDocumento1DaRicevere, p.Ricevi)
     p.Invia(c.ServerToClient.Risposte.InfoDocumento1, String.Join("|", "s.txt", 6, If(Corpo Is Nothing, "", "c.txt"),
-                                                                  If(Corpo, "").Length, NomeTestata, Testata.Length, 0))
+                                                                  If(Corpo, "").Length, NomeTestata, Testata.Length, Collegato))
     Assert.Equal(c.ClientToServer.Richieste.InviamiScript, p.Ricevi)
     p.InviaByte(Encoding.ASCII.GetBytes("script"))
     Assert.Equal(c.ClientToServer.Informa.FileRicevutoCorrettamente, p.Ricevi)
@@ -58,6 +59,14 @@ Public Class RicezioneTests
       p.Invia(c.ServerToClient.Informa.DocumentoVuoto)
       p.Invia(c.ServerToClient.Informa.FineInvioDocumento)
       Assert.Equal("FineRicezioneDocumento D1 True True", p.Attendi("FineRicezioneDocumento"))
+
+      ' A linked document after the duplicate keeps its pages and is not a duplicate.
+      InviaDocumento(p, "l.ini", Nothing, Intestazione, 1)
+      Assert.Equal(c.ClientToServer.Informa.FileRicevutoCorrettamente, p.Ricevi)
+      Assert.Equal(c.ClientToServer.Informa.FileRicevutoCorrettamente, InviaPagina(p, "p1.txt", Encoding.ASCII.GetBytes("collegata"), "636F6C6C"))
+      p.Invia(c.ServerToClient.Informa.FineInvioDocumento)
+      Assert.Equal("PaginaRicevuta p1.txt collegata", p.Attendi("PaginaRicevuta"))
+      Assert.Equal("FineRicezioneDocumento D1 False False", p.Evento)
     End Using
   End Sub
 

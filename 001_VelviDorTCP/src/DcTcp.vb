@@ -253,11 +253,10 @@ Public Class DcTcp
       End If
     ElseIf mAttivita.Codice = DcTcpAttività.enmDcTcpConnessioneAttivita.dctca_RicezioneFileScriptDocumentoInCorso Then
       ' The first chunk (count 0) creates or truncates the file and later chunks append to it. The
-      ' file is reopened and closed on every read.
-      Dim oFS As New FileStream(CombinaPercorso(My.ApplicationSettings.DirectoryRicezione, mInfoDocumento1.NomeScript), IIf(intByteLetti > 0, FileMode.Append, FileMode.Create), IO.FileAccess.Write)
-
-      oFS.Write(mbytReadBuffer, 0, BytesRead)
-      oFS.Close()
+      ' file is reopened and closed on every read, also when the write fails.
+      Using oFS As New FileStream(CombinaPercorso(My.ApplicationSettings.DirectoryRicezione, mInfoDocumento1.NomeScript), IIf(intByteLetti > 0, FileMode.Append, FileMode.Create), IO.FileAccess.Write)
+        oFS.Write(mbytReadBuffer, 0, BytesRead)
+      End Using
 
       intByteLetti += BytesRead
 
@@ -277,10 +276,9 @@ Public Class DcTcp
         End If
       End If
     ElseIf mAttivita.Codice = DcTcpAttività.enmDcTcpConnessioneAttivita.dctca_RicezioneFileCorpoDocumentoInCorso Then
-      Dim oFS As New FileStream(CombinaPercorso(My.ApplicationSettings.DirectoryRicezione, mInfoDocumento1.NomeCorpo), IIf(intByteLetti > 0, FileMode.Append, FileMode.Create), IO.FileAccess.Write)
-
-      oFS.Write(mbytReadBuffer, 0, BytesRead)
-      oFS.Close()
+      Using oFS As New FileStream(CombinaPercorso(My.ApplicationSettings.DirectoryRicezione, mInfoDocumento1.NomeCorpo), IIf(intByteLetti > 0, FileMode.Append, FileMode.Create), IO.FileAccess.Write)
+        oFS.Write(mbytReadBuffer, 0, BytesRead)
+      End Using
 
       intByteLetti += BytesRead
 
@@ -291,12 +289,10 @@ Public Class DcTcp
         Me.InviaMessaggio(pDsComandiTCP.ClientToServer.Richieste.InviamiIntestazione)
       End If
     ElseIf mAttivita.Codice = DcTcpAttività.enmDcTcpConnessioneAttivita.dctca_RicezioneFileIntestazioneDocumentoInCorso Then
-      Dim oFS As IO.FileStream
-
       If Directory.Exists(My.ApplicationSettings.DirectoryRicezione) = False Then Directory.CreateDirectory(My.ApplicationSettings.DirectoryRicezione)
-      oFS = New IO.FileStream(CombinaPercorso(My.ApplicationSettings.DirectoryRicezione, mInfoDocumento1.NomeIntestazione), IIf(intByteLetti > 0, FileMode.Append, FileMode.Create), IO.FileAccess.Write)
-      oFS.Write(mbytReadBuffer, 0, BytesRead)
-      oFS.Close()
+      Using oFS As New IO.FileStream(CombinaPercorso(My.ApplicationSettings.DirectoryRicezione, mInfoDocumento1.NomeIntestazione), IIf(intByteLetti > 0, FileMode.Append, FileMode.Create), IO.FileAccess.Write)
+        oFS.Write(mbytReadBuffer, 0, BytesRead)
+      End Using
 
       intByteLetti += BytesRead
       If intByteLetti = mInfoDocumento1.DimensioneIntestazione Then
@@ -435,11 +431,13 @@ Public Class DcTcp
               ElseIf strComando = pDsComandiTCP.ServerToClient.Richieste.RichiestaInvioDocumento Then
                 'Il server č pronto a inviare un intero documento
                 mAttivita.Codice = DcTcpAttività.enmDcTcpConnessioneAttivita.dctca_ChiedoInfoDocumento1DaRicevere
-                ' Per-document flags are cleared before the info request. The cancel flag is
-                ' cleared here and again at FineInvioDocumento.
+                ' Per-document flags are cleared before the info request, so a linked document,
+                ' which NuovoDocumento does not mark, is never taken for the earlier duplicate. The
+                ' cancel flag is cleared here and again at FineInvioDocumento.
                 mInfoDocumento1.Buffer = Nothing
                 mblnAnnullaRicezioneDocumento = False
                 mblnDocumentoVuoto = False
+                mblnDocumentoDuplicato = False
                 Me.InviaMessaggio(pDsComandiTCP.ClientToServer.Richieste.InfoDocumento1DaRicevere)
                 mAttivita.Codice = DcTcpAttività.enmDcTcpConnessioneAttivita.dctca_AttendoInfoDocumento1DaRicevere
               ElseIf strComando = pDsComandiTCP.ServerToClient.Richieste.RichiestaInvioFile Then
@@ -541,7 +539,8 @@ Public Class DcTcp
     AddHandler sea.Completed, AddressOf CallBackDisconnection
     ' Under Mono a disconnect alone leaves the link open, so the link is shut down first.
     mTcp.Client.Shutdown(SocketShutdown.Both)
-    mTcp.Client.DisconnectAsync(sea)
+    ' False means it completed at once, and then Completed is not raised.
+    If Not mTcp.Client.DisconnectAsync(sea) Then CallBackDisconnection(mTcp.Client, sea)
   End Function
 
   Public ReadOnly Property Porta() As String
