@@ -163,7 +163,6 @@ Public Class DcTcp
       Exit Sub
     End If
     Try
-      Dim oSKT As Socket = mTcp.Client
       intLenData = mTcp.GetStream.EndRead(ar)
 
       If intLenData > 0 Then
@@ -380,7 +379,7 @@ Public Class DcTcp
                 If stmUtente = String.Empty Then
                   ' Fallback identity when no user is configured: machine name, a space, then the
                   ' Windows user name.
-                  stmUtente = Environment.MachineName.ToString & " " & Environment.UserName
+                  stmUtente = Environment.MachineName & " " & Environment.UserName
                 End If
                 Me.InviaMessaggio(pDsComandiTCP.ClientToServer.Risposte.Utente & stmUtente)
               ElseIf strComando = pDsComandiTCP.ServerToClient.Richieste.MacAddress Then
@@ -396,19 +395,11 @@ Public Class DcTcp
                 Me.InviaMessaggio(pDsComandiTCP.ClientToServer.Risposte.Versione & "01.00.01")
               ElseIf strComando = pDsComandiTCP.ServerToClient.Informa.LicenzeInsufficienti Then
                 If mTcp.Client.Connected Then
-                  Dim parg As New SocketAsyncEventArgs
-
-                  parg.UserToken = mTcp.Client
-                  parg.DisconnectReuseSocket = True
                   DisconnettiAsync()
                 End If
                 RaiseEvent NotificaMessaggio(strComando, String.Empty)
               ElseIf strComando = pDsComandiTCP.ServerToClient.Informa.UtenteNonAccettato Then
                 If mTcp.Client.Connected Then
-                  Dim parg As New SocketAsyncEventArgs
-
-                  parg.UserToken = mTcp.Client
-                  parg.DisconnectReuseSocket = True
                   DisconnettiAsync()
                 End If
                 RaiseEvent NotificaMessaggio(strComando, String.Empty)
@@ -640,7 +631,7 @@ Public Class DcTcp
 
           Dim oDLRT As DsNetFileIni.DsFileIni = New DsNetFileIni.DsFileIni
           ' With no NumeroCollegati key the default 0 means no Percorso keys are written.
-          Dim intNumeroCollegati As Integer = CInt(oDLRT.ReadIniNumber(strIntestazioneDocumenti, "Collegati", "NumeroCollegati", 0))
+          Dim intNumeroCollegati As Integer = oDLRT.ReadIniNumber(strIntestazioneDocumenti, "Collegati", "NumeroCollegati", 0)
           With mInfoDocumento1
             .IdDocumento = oDLRT.ReadIniString(strIntestazioneDocumenti, "Proprieta", "Id", String.Empty, 255)
             ' The Id comes from the header file, so it goes through the same containment check as
