@@ -375,13 +375,13 @@ Public Class DcTcp
 
               ElseIf strComando = pDsComandiTCP.ServerToClient.Richieste.Utente Then
                 mAttivita.Codice = DcTcpAttività.enmDcTcpConnessioneAttivita.dctca_InvioUtente
-                Dim stmUtente As String = My.ApplicationSettings.DcSettings.Utente
-                If stmUtente = String.Empty Then
+                Dim strUtente As String = My.ApplicationSettings.DcSettings.Utente
+                If strUtente = String.Empty Then
                   ' Fallback identity when no user is configured: machine name, a space, then the
                   ' Windows user name.
-                  stmUtente = Environment.MachineName & " " & Environment.UserName
+                  strUtente = Environment.MachineName & " " & Environment.UserName
                 End If
-                Me.InviaMessaggio(pDsComandiTCP.ClientToServer.Risposte.Utente & stmUtente)
+                Me.InviaMessaggio(pDsComandiTCP.ClientToServer.Risposte.Utente & strUtente)
               ElseIf strComando = pDsComandiTCP.ServerToClient.Richieste.MacAddress Then
                 mAttivita.Codice = DcTcpAttività.enmDcTcpConnessioneAttivita.dctca_InvioMacAddress
                 Me.InviaMessaggio(pDsComandiTCP.ClientToServer.Risposte.MacAddress & modGenerale.MacAddress(LocalIp))
@@ -491,9 +491,9 @@ Public Class DcTcp
     End SyncLock
 
     Try
-      Dim rar As IAsyncResult = mTcp.BeginConnect(My.ApplicationSettings.DcSettings.IndirizzoRemoto, My.ApplicationSettings.DcSettings.PortaRemota, AddressOf CallBackConnection, Nothing)
+      Dim ar As IAsyncResult = mTcp.BeginConnect(My.ApplicationSettings.DcSettings.IndirizzoRemoto, My.ApplicationSettings.DcSettings.PortaRemota, AddressOf CallBackConnection, Nothing)
 
-      If rar.AsyncWaitHandle.WaitOne(20000, False) = False Then
+      If ar.AsyncWaitHandle.WaitOne(20000, False) = False Then
         'Sono passati 20 secondi e ancora la connessione non č avvenuta nč ha lanciato un'eccezione
         pDsLog.EventoLog("Connetti_WaitOne> TimeOut", enmTipoEvento.Warning)
       End If
@@ -629,11 +629,11 @@ Public Class DcTcp
           End If
           File.Move(strIntestazioneRicezione, strIntestazioneDocumenti)
 
-          Dim oDLRT As DsNetFileIni.DsFileIni = New DsNetFileIni.DsFileIni
+          Dim oFileIni As DsNetFileIni.DsFileIni = New DsNetFileIni.DsFileIni
           ' With no NumeroCollegati key the default 0 means no Percorso keys are written.
-          Dim intNumeroCollegati As Integer = oDLRT.ReadIniNumber(strIntestazioneDocumenti, "Collegati", "NumeroCollegati", 0)
+          Dim intNumeroCollegati As Integer = oFileIni.ReadIniNumber(strIntestazioneDocumenti, "Collegati", "NumeroCollegati", 0)
           With mInfoDocumento1
-            .IdDocumento = oDLRT.ReadIniString(strIntestazioneDocumenti, "Proprieta", "Id", String.Empty, 255)
+            .IdDocumento = oFileIni.ReadIniString(strIntestazioneDocumenti, "Proprieta", "Id", String.Empty, 255)
             ' The Id comes from the header file, so it goes through the same containment check as
             ' the file names.
             .DirectoryDocumento = CombinaPercorso(My.ApplicationSettings.DirectoryDocumenti, .IdDocumento)
@@ -642,7 +642,7 @@ Public Class DcTcp
             End If
 
             For idx As Integer = 0 To intNumeroCollegati - 1
-              oDLRT.WriteIniString(strIntestazioneDocumenti, "Collegati", "Percorso" & idx.ToString, My.ApplicationSettings.DirectoryDocumenti)
+              oFileIni.WriteIniString(strIntestazioneDocumenti, "Collegati", "Percorso" & idx.ToString, My.ApplicationSettings.DirectoryDocumenti)
             Next
 
             RaiseEvent InizioRicezioneDocumento(.IdDocumento, .NomeIntestazione)
