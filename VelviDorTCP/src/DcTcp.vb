@@ -166,7 +166,7 @@ Public Class DcTcp
       intLenData = mTcp.GetStream.EndRead(ar)
 
       If intLenData > 0 Then
-        'Restiuisce 0 se la connessione č stata interrotta
+        'Restituisce 0 se la connessione è stata interrotta
         Try
           Me.KbRicevuti = (Me.muintByteRicevuti + intLenData)
           Me.ElaboraComando(intLenData)
@@ -420,7 +420,7 @@ Public Class DcTcp
               ElseIf strComando = pDsComandiTCP.ServerToClient.Informa.VersioneServer Then
                 mstrVersioneServer = TagValore(strCommands(i))
               ElseIf strComando = pDsComandiTCP.ServerToClient.Richieste.RichiestaInvioDocumento Then
-                'Il server č pronto a inviare un intero documento
+                'Il server è pronto a inviare un intero documento
                 mAttivita.Codice = DcTcpAttività.enmDcTcpConnessioneAttivita.dctca_ChiedoInfoDocumento1DaRicevere
                 ' Per-document flags are cleared before the info request, so a linked document,
                 ' which NuovoDocumento does not mark, is never taken for the earlier duplicate. The
@@ -432,7 +432,7 @@ Public Class DcTcp
                 Me.InviaMessaggio(pDsComandiTCP.ClientToServer.Richieste.InfoDocumento1DaRicevere)
                 mAttivita.Codice = DcTcpAttività.enmDcTcpConnessioneAttivita.dctca_AttendoInfoDocumento1DaRicevere
               ElseIf strComando = pDsComandiTCP.ServerToClient.Richieste.RichiestaInvioFile Then
-                'Il server č pronto a inviare un file
+                'Il server è pronto a inviare un file
                 mAttivita.Codice = DcTcpAttività.enmDcTcpConnessioneAttivita.dctca_ChiedoInfoFile1DaRicevere
                 Me.InviaMessaggio(pDsComandiTCP.ClientToServer.Richieste.InfoFile1DaRicevere)
                 mAttivita.Codice = DcTcpAttività.enmDcTcpConnessioneAttivita.dctca_AttendoInfoFile1DaRicevere
@@ -445,7 +445,7 @@ Public Class DcTcp
               End If
             End If
           Else
-            'Č l'ultimo buffer
+            'È l'ultimo buffer
             mstrIncompleteBuffer = strCommands(i)
           End If
         End If
@@ -494,7 +494,7 @@ Public Class DcTcp
       Dim ar As IAsyncResult = mTcp.BeginConnect(My.ApplicationSettings.DcSettings.IndirizzoRemoto, My.ApplicationSettings.DcSettings.PortaRemota, AddressOf CallBackConnection, Nothing)
 
       If ar.AsyncWaitHandle.WaitOne(20000, False) = False Then
-        'Sono passati 20 secondi e ancora la connessione non č avvenuta nč ha lanciato un'eccezione
+        'Sono passati 20 secondi e ancora la connessione non è avvenuta né ha lanciato un'eccezione
         pDsLog.EventoLog("Connetti_WaitOne> TimeOut", enmTipoEvento.Warning)
       End If
     Catch ex As Exception
@@ -609,11 +609,11 @@ Public Class DcTcp
       End If
     Else
       If File.Exists(strIntestazioneRicezione) Then
-        'L'ultimo file inviato č quello di intestazione. Ora posso creare il nuovo documento
+        'L'ultimo file inviato è quello di intestazione. Ora posso creare il nuovo documento
         mblnDocumentoDuplicato = File.Exists(strIntestazioneDocumenti)
         If mblnDocumentoDuplicato = False Then
           'Solo se non esiste nella directory predefinita
-          'Sposto il file scipt nella directory corpi
+          'Sposto il file script nella directory corpi
           'Sposto il file corpo nella directory Corpi
           If File.Exists(strCorpoRicezione) Then
             ' Body and script files in the Corpi folder may be shared by several documents, so an
