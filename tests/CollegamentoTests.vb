@@ -60,8 +60,8 @@ Public Class CollegamentoTests
       Assert.Equal("NotificaMessaggio <S.Altro>" & strAltro, p.Evento)
 
       Dim uintRicevuti As UInteger = (c.ServerToClient.Informa.NomeServer & "Archivio" & c.ServerToClient.Informa.VersioneServer &
-        "0001.0010.0000" & c.ServerToClient.Richieste.Versione & "<S.Altro>" & strAltro).Length + 4 * 2
-      Dim uintInviati As UInteger = strRisposta.Length + 2
+        "0001.0010.0000" & c.ServerToClient.Richieste.Versione & "<S.Altro>" & strAltro).Length + 4 * modGenerale.pcstSeparatoreMessaggi.Length
+      Dim uintInviati As UInteger = strRisposta.Length + modGenerale.pcstSeparatoreMessaggi.Length
       Assert.Equal({uintRicevuti, uintInviati}, uintTraffico)
       Assert.Equal(CUInt(uintRicevuti / 1024), p.Dc.KbRicevuti)
       Assert.Equal(CUInt(uintInviati / 1024), p.Dc.KbInviati)
